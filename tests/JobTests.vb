@@ -1,0 +1,39 @@
+Imports System.IO
+Imports Xunit
+
+'One test a job of the updater, each through the real ComboLiveUpdate.exe in its own copy of the program's folder.
+Public Class JobTests
+    Private Const MultiUserCode As String = "<root><UConfig>qfzqj76me23bp</UConfig></root>"
+
+    <Fact>
+    Public Sub Job1_StartsWithTheShippedSettingsAndEndsWithoutThem()
+        Using app As New AppFolder()
+            File.Delete(Path.Combine(app.Dir, "Settings", "WINa86pz.dll"))
+            Dim p As Process = app.Run("ComboLiveUpdate.exe")
+            AppFolder.Window("Configuration Error")
+            AppFolder.Click("OK")
+            Assert.True(p.WaitForExit(30000))
+        End Using
+        'With nothing listening at the proxy, both update hosts fail (job 2): the maintenance message, then the window.
+        Using app As New AppFolder()
+            app.PointProxyAtFreePort()
+            Dim p As Process = app.Run("ComboLiveUpdate.exe")
+            AppFolder.Window("OK")
+            Assert.Equal(2, app.Text("LiveUpdateCombo.txt").Split(ChrW(10)).Count(Function(l) l.Contains("DownloadUpdatexml Exception")))
+            AppFolder.Click("OK")
+            AppFolder.Window("Combo Live Update")
+            AppFolder.Window("Updating From : http://liveupdate.northwindapi.example")
+            Assert.False(p.HasExited)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job2_FetchesTheManifestThroughTheProxy()
+        Using app As New AppFolder()
+            app.ServeRelease(AppFolder.Manifest("1.0", "1.0", "1.0", "1.0"))
+            app.Write("Direct.txt", "")
+            app.RunToEnd()
+            Assert.Equal(File.ReadAllText(Path.Combine(app.Release, "LiveUpdate", "WebtelComboLiveUpdate.xml")), app.Text("Temp/WebtelComboLiveUpdate.xml"))
+        End Using
+    End Sub
+End Class
