@@ -36,4 +36,46 @@ Public Class JobTests
             Assert.Equal(File.ReadAllText(Path.Combine(app.Release, "LiveUpdate", "WebtelComboLiveUpdate.xml")), app.Text("Temp/WebtelComboLiveUpdate.xml"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Job3_WithDirectTxtUpdatesOnlyNewerPartsAndOnlyWhenTheComboVersionIsNewer()
+        Using app As New AppFolder()
+            app.ServeRelease(AppFolder.Manifest("2.0", "1.0", "2.0", "2.0"))
+            app.Write("Direct.txt", "")
+            app.RunToEnd()
+            app.WaitForProduct()
+            Assert.True(File.Exists(Path.Combine(app.Dir, "WebtelComboPack.txt")))
+            Assert.True(File.Exists(Path.Combine(app.Dir, "Other.txt")))
+            Assert.False(File.Exists(Path.Combine(app.Dir, "ComboLiveUpdate1.txt")))
+            Assert.False(File.Exists(Path.Combine(app.Dir, "Direct.txt")))
+        End Using
+        Using app As New AppFolder()
+            app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "1.0"))
+            app.Write("Direct.txt", "")
+            app.RunToEnd()
+            app.WaitForProduct()
+            Assert.Equal({"WebtelComboLiveUpdate.xml"}, Directory.GetFiles(Path.Combine(app.Dir, "Temp")).Select(AddressOf Path.GetFileName))
+            Assert.False(Directory.Exists(Path.Combine(app.Dir, "UpdateVer")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job4And5_DownloadsAllPartsBacksUpAndInstallsThemAndStartsTheProduct()
+        Using app As New AppFolder()
+            app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "2.0"))
+            app.Write("DBConnect.dll", "old")
+            Dim installed As String = app.Text("Config/WebtelComboLiveUpdate.xml")
+            app.RunToEnd()
+            app.WaitForProduct()
+            Assert.Equal(3, app.Text("LiveUpdateCombo.txt").Split(ChrW(10)).Count(Function(l) l.Contains(".zip Download Complete")))
+            For Each part As String In {"WebtelComboPack.txt", "ComboLiveUpdate1.txt", "Other.txt", "UpdateVer/Ver0/WebtelComboPack.exe", "UpdateVer/Ver0/ComboLiveUpdate.exe"}
+                Assert.True(File.Exists(Path.Combine(app.Dir, part)), part)
+            Next
+            Assert.Equal("new", app.Text("DBConnect.dll"))
+            Assert.Equal("old", app.Text("UpdateVer/Ver0/DBConnect.dll"))
+            Assert.Equal(installed, app.Text("UpdateVer/Ver0/WebtelComboLiveUpdate.xml"))
+            Assert.Equal(File.ReadAllText(Path.Combine(app.Release, "LiveUpdate", "WebtelComboLiveUpdate.xml")), app.Text("Config/WebtelComboLiveUpdate.xml"))
+            Assert.False(Directory.Exists(Path.Combine(app.Dir, "Temp")))
+        End Using
+    End Sub
 End Class
