@@ -104,12 +104,12 @@ Public Class AppFolder
 
     'The visible X window whose title is exactly the given text: forms, message boxes and their buttons and labels.
     Public Shared Function Window(ByVal title As String) As String
-        Dim id As String = ""
-        WaitFor(Function()
-                    id = Xdotool("search --onlyvisible --name ""^" & title & "$""")
-                    Return id.Length > 0
-                End Function, "a window " & title)
-        Return id.Split(ChrW(10))(0)
+        WaitFor(Function() Visible(title), "a window " & title)
+        Return Xdotool("search --onlyvisible --name ""^" & title & "$""").Split(ChrW(10))(0)
+    End Function
+
+    Public Shared Function Visible(ByVal title As String) As Boolean
+        Return Xdotool("search --onlyvisible --name ""^" & title & "$""").Length > 0
     End Function
 
     Public Shared Sub Click(ByVal title As String)

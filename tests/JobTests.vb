@@ -78,4 +78,53 @@ Public Class JobTests
             Assert.False(Directory.Exists(Path.Combine(app.Dir, "Temp")))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Job6_MultiUserWithLocalDllCopiesTheUpdateFromTheServersShare()
+        Using app As New AppFolder()
+            app.Write("Settings/WINa86pz.dll", MultiUserCode)
+            app.Write("local.dll", "")
+            app.MakeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "2.0"))
+            app.Write(":/Program Files/MySQL/MySQL Server 5.0/Settings/Config.xml", "<root><ServerName>" & app.Release.TrimStart("/"c).Replace("/", "\") & "</ServerName></root>")
+            app.RunToEnd()
+            app.WaitForProduct()
+            Assert.True(File.Exists(Path.Combine(app.Dir, "ComboLiveUpdate1.txt")))
+            Assert.Equal("new", app.Text("DBConnect.dll"))
+            Assert.False(File.Exists(Path.Combine(app.Dir, "local.dll")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job6_MultiUserWithoutLocalDllMovesTheDownloadsToTheServersShare()
+        Using app As New AppFolder()
+            app.Write("Settings/WINa86pz.dll", MultiUserCode)
+            app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "2.0"))
+            Dim share As String = Path.Combine(app.Dir, "share")
+            Directory.CreateDirectory(Path.Combine(share, "Liveupdate", "Webecombo"))
+            app.Write(":/Program Files/MySQL/MySQL Server 5.0/Settings/Config.xml", "<root><ServerName>" & share.TrimStart("/"c).Replace("/", "\") & "</ServerName></root>")
+            app.RunToEnd()
+            app.WaitForProduct()
+            Assert.True(File.Exists(Path.Combine(app.Dir, "ComboLiveUpdate1.txt")))
+            Assert.True(File.Exists(Path.Combine(share, "Liveupdate", "WebtelComboLiveUpdate.xml")))
+            Assert.Equal({"ComboLiveUpdate1.zip", "Other.zip", "WebtelComboPack.zip"}, Directory.GetFiles(Path.Combine(share, "Liveupdate", "Webecombo")).Select(AddressOf Path.GetFileName).OrderBy(Function(n) n))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job7_StopDownloadAsksAndClosesOnlyOnYes()
+        Using app As New AppFolder()
+            app.PointProxyAtFreePort()
+            Dim p As Process = app.Run("ComboLiveUpdate.exe")
+            AppFolder.Click("OK")
+            AppFolder.Click("Stop Download")
+            AppFolder.Window("Live Update")
+            AppFolder.Click("No")
+            AppFolder.WaitFor(Function() Not AppFolder.Visible("Live Update"), "the question to close")
+            Assert.True(AppFolder.Visible("Combo Live Update"))
+            Assert.False(p.HasExited)
+            AppFolder.Click("Stop Download")
+            AppFolder.Click("Yes")
+            Assert.True(p.WaitForExit(30000))
+        End Using
+    End Sub
 End Class
