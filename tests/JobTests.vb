@@ -5,6 +5,13 @@ Imports Xunit
 Public Class JobTests
     Private Const MultiUserCode As String = "<root><UConfig>qfzqj76me23bp</UConfig></root>"
 
+    'Serves a release with this manifest and runs the program with Direct.txt to its end.
+    Private Shared Sub RunWithDirectTxt(ByVal app As AppFolder, ByVal manifest As String)
+        app.ServeRelease(manifest)
+        app.Write("Direct.txt", "")
+        app.RunToEnd()
+    End Sub
+
     <Fact>
     Public Sub Job1_StartsWithTheShippedSettingsAndEndsWithoutThem()
         Using app As New AppFolder()
@@ -30,9 +37,7 @@ Public Class JobTests
     <Fact>
     Public Sub Job2_FetchesTheManifestThroughTheProxy()
         Using app As New AppFolder()
-            app.ServeRelease(AppFolder.Manifest("1.0", "1.0", "1.0", "1.0"))
-            app.Write("Direct.txt", "")
-            app.RunToEnd()
+            RunWithDirectTxt(app, AppFolder.Manifest("1.0", "1.0", "1.0", "1.0"))
             Assert.Equal(File.ReadAllText(Path.Combine(app.Release, "LiveUpdate", "WebtelComboLiveUpdate.xml")), app.Text("Temp/WebtelComboLiveUpdate.xml"))
         End Using
     End Sub
@@ -40,9 +45,7 @@ Public Class JobTests
     <Fact>
     Public Sub Job3_WithDirectTxtUpdatesOnlyNewerPartsAndOnlyWhenTheComboVersionIsNewer()
         Using app As New AppFolder()
-            app.ServeRelease(AppFolder.Manifest("2.0", "1.0", "2.0", "2.0"))
-            app.Write("Direct.txt", "")
-            app.RunToEnd()
+            RunWithDirectTxt(app, AppFolder.Manifest("2.0", "1.0", "2.0", "2.0"))
             app.WaitForProduct()
             Assert.True(File.Exists(Path.Combine(app.Dir, "WebtelComboPack.txt")))
             Assert.True(File.Exists(Path.Combine(app.Dir, "Other.txt")))
@@ -50,9 +53,7 @@ Public Class JobTests
             Assert.False(File.Exists(Path.Combine(app.Dir, "Direct.txt")))
         End Using
         Using app As New AppFolder()
-            app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "1.0"))
-            app.Write("Direct.txt", "")
-            app.RunToEnd()
+            RunWithDirectTxt(app, AppFolder.Manifest("2.0", "2.0", "2.0", "1.0"))
             app.WaitForProduct()
             Assert.Equal({"WebtelComboLiveUpdate.xml"}, Directory.GetFiles(Path.Combine(app.Dir, "Temp")).Select(AddressOf Path.GetFileName))
             Assert.False(Directory.Exists(Path.Combine(app.Dir, "UpdateVer")))

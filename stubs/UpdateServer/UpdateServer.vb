@@ -33,8 +33,9 @@ Module UpdateServer
             Loop
             Dim urlPath As String = If(target.StartsWith("/"), target, New Uri(target).AbsolutePath)
             Dim file As String = Path.Combine(root, Uri.UnescapeDataString(urlPath.Split("?"c)(0)).TrimStart("/"c))
-            Dim body As Byte() = If(IO.File.Exists(file), IO.File.ReadAllBytes(file), New Byte() {})
-            Dim status As String = If(IO.File.Exists(file), "200 OK", "404 Not Found")
+            Dim found As Boolean = IO.File.Exists(file)
+            Dim body As Byte() = If(found, IO.File.ReadAllBytes(file), New Byte() {})
+            Dim status As String = If(found, "200 OK", "404 Not Found")
             Console.WriteLine(status & " " & target)
             Dim head As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 " & status & vbCrLf & "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
             stream.Write(head, 0, head.Length)
