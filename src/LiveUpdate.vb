@@ -420,6 +420,7 @@ Public Class LiveUpdate
         Catch ex As Exception
             lblInfo.Text = "Error Updating Files : Rolling Back Previous Files."
             RollBack()
+            StartTaxSRV()
             MsgBox(ex.Message)
             lblInfo.Refresh()
             lblInfo.Text = "LiveUpdate Failed"
@@ -503,6 +504,7 @@ Public Class LiveUpdate
         lblInfo.Refresh()
         lblInfo.Text = "Download Complete !!"
 
+        StartTaxSRV()
         Try
             Shell(Application.StartupPath & "\WebtelComboPack.exe", 1, False, -1)
             My.Resources.ResourceManager.ReleaseAllResources()
@@ -519,8 +521,6 @@ Public Class LiveUpdate
         Catch ex As Exception
 
         End Try
-
-        StartTaxSRV()
     End Sub
 
     Private Sub StopTaxSrv()
@@ -706,7 +706,7 @@ Public Class LiveUpdate
 
     Private Sub movefile()
         Dim objDir As New IO.DirectoryInfo(Application.StartupPath & "\Temp")
-        For Each objFile As FileInfo In objDir.GetFiles
+        For Each objFile As FileInfo In objDir.GetFiles("*.zip")
             unpack(objFile.FullName, Application.StartupPath)
         Next
     End Sub
@@ -900,7 +900,7 @@ upupdate:
             boolcomboexe = True
             List_status.Items.Add("WEB-e-Combo Updates")
             If LocalUpdate Then
-                If Not File.Exists("\\" & CommonPath & "/LiveUpdate/webecombo/WebtelComboPack.zip") Then
+                If Not File.Exists(CommonPath & "/LiveUpdate/webecombo/WebtelComboPack.zip") Then
                     GoTo matchfailed
                 End If
 
@@ -919,7 +919,7 @@ upupdate:
             boolwebecomboLiveUpdate = True
             List_status.Items.Add("ComboLiveupdate")
             If LocalUpdate Then
-                If Not File.Exists("\\" & CommonPath & "/LiveUpdate/webecombo/ComboLiveUpdate1.zip") Then
+                If Not File.Exists(CommonPath & "/LiveUpdate/webecombo/ComboLiveUpdate1.zip") Then
                     GoTo matchfailed
                 End If
 
@@ -941,7 +941,7 @@ upupdate:
             Other = True
             List_status.Items.Add("Others Files Updates")
             If LocalUpdate Then
-                If Not File.Exists("\\" & CommonPath & "/LiveUpdate/webecombo/Other.zip") Then
+                If Not File.Exists(CommonPath & "/LiveUpdate/webecombo/Other.zip") Then
                     GoTo matchfailed
                 End If
 
@@ -1027,7 +1027,7 @@ upupdate:
             Try
                 File.Copy(sUrl, sFilePath, True)
             Catch ex As Exception
-
+                Throw
             End Try
             Exit Sub
         End If
@@ -1075,7 +1075,7 @@ upupdate:
                 System.Threading.Thread.Sleep(1000) ' give chance to start
             Loop While Not (d.State = WebtelDownload.Core.DownloaderState.Completed Or d.State = WebtelDownload.Core.DownloaderState.Error) AndAlso d.RemoteFileInfo Is Nothing
 
-            ProgressBar1.MaxValue = CInt(d.RemoteFileInfo.FileSize) \ 1024
+            If d.RemoteFileInfo IsNot Nothing Then ProgressBar1.MaxValue = CInt(d.RemoteFileInfo.FileSize) \ 1024
             While True '1
                 Try
 
@@ -1092,11 +1092,12 @@ upupdate:
                     ProgressBar1.MaxValue = CInt(d.Transfered) \ 1024
                 End Try
             End While
-
+            If d.State = WebtelDownload.Core.DownloaderState.Error Then Throw New WebException(sUrl & " Download Failed")
 
             WriteLog(sUrl.ToString.Substring(sUrl.LastIndexOf("/") + 1).ToString + " Download Complete")
         Catch er As Exception
             WriteLog(er.Message.ToString + ":Download")
+            Throw
         End Try
 
     End Sub
@@ -1138,7 +1139,7 @@ upupdate:
 
 #Region "UnPack & log Write"
     Private Sub unpack(ByVal tempFile As String, ByVal InstallDir As String)
-        Dim zip As ZipFile
+        Dim zip As ZipFile = Nothing
 
         Try
             zip = New ZipFile(tempFile)
@@ -1148,11 +1149,15 @@ upupdate:
                     e.Extract(InstallDir, ExtractExistingFileAction.OverwriteSilently)
                 Catch ex As Exception
                     WriteLog("UnPack Extract Exception : " & ex.Message)
+                    Throw
                 End Try
 
             Next
-        Catch ex As Exception
+        Catch ex As Exception When zip Is Nothing
             WriteLog("UnPack Creating Instance Ionic.Zip.ZipFile Exception : " & ex.Message)
+            Throw
+        Finally
+            If zip IsNot Nothing Then zip.Dispose()
         End Try
     End Sub
 

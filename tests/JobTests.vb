@@ -77,7 +77,43 @@ Public Class JobTests
             Assert.Equal(installed, app.Text("UpdateVer/Ver0/WebtelComboLiveUpdate.xml"))
             Assert.Equal(File.ReadAllText(Path.Combine(app.Release, "LiveUpdate", "WebtelComboLiveUpdate.xml")), app.Text("Config/WebtelComboLiveUpdate.xml"))
             Assert.False(Directory.Exists(Path.Combine(app.Dir, "Temp")))
+            Assert.Contains("TaxSrv ISClosedByUs", app.Text("LiveUpdateCombo.txt"))
         End Using
+        'A part missing on the server stops the update before any file is moved.
+        Using app As New AppFolder()
+            app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "2.0"))
+            File.Delete(Path.Combine(app.Release, "LiveUpdate", "webecombo", "ComboLiveUpdate1.zip"))
+            Dim installed As String = app.Text("Config/WebtelComboLiveUpdate.xml")
+            app.RunToEnd()
+            Assert.True(File.Exists(Path.Combine(app.Dir, "ComboLiveUpdate.exe")))
+            Assert.Equal(installed, app.Text("Config/WebtelComboLiveUpdate.xml"))
+        End Using
+        'A zip that can't be opened, or whose entry is corrupt, rolls the files back and starts the tax service again.
+        For Each corrupt As Action(Of String) In {Sub(zip) File.WriteAllText(zip, "not a zip"), AddressOf CorruptEntry}
+            Using app As New AppFolder()
+                app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "2.0"))
+                corrupt(Path.Combine(app.Release, "LiveUpdate", "webecombo", "Other.zip"))
+                app.Write("DBConnect.dll", "old")
+                Dim installed As String = app.Text("Config/WebtelComboLiveUpdate.xml")
+                Dim p As Process = app.Run("ComboLiveUpdate.exe")
+                AppFolder.Click("OK")
+                Assert.True(p.WaitForExit(30000))
+                Assert.Equal("old", app.Text("DBConnect.dll"))
+                Assert.Equal(installed, app.Text("Config/WebtelComboLiveUpdate.xml"))
+                Assert.Contains("TaxSrv ISClosedByUs", app.Text("LiveUpdateCombo.txt"))
+            End Using
+        Next
+    End Sub
+
+    'Writes a zip holding DBConnect.dll stored as it is, then changes a byte of its content, so that it fails its CRC check.
+    Private Shared Sub CorruptEntry(ByVal zipPath As String)
+        Using zip As New Ionic.Zip.ZipFile() With {.CompressionLevel = Ionic.Zlib.CompressionLevel.None}
+            zip.AddEntry("DBConnect.dll", "new")
+            zip.Save(zipPath)
+        End Using
+        Dim bytes As Byte() = File.ReadAllBytes(zipPath)
+        bytes(Text.Encoding.GetEncoding(28591).GetString(bytes).IndexOf("new")) = AscW("N")
+        File.WriteAllBytes(zipPath, bytes)
     End Sub
 
     <Fact>
