@@ -38,8 +38,8 @@ Public Class LiveUpdate
     Dim extensions As List(Of IExtension)
     Dim IsClosedByUs As Boolean = False
 
-#Region "Form1_Load"
-    Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+#Region "LiveUpdate_Load"
+    Private Sub LiveUpdate_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
             'Enable HTTP & FTP extension to enable internet connection
             extensions = New List(Of IExtension)()
@@ -989,23 +989,23 @@ upupdate:
 
 #Region "DownLoad"
     Sub downloadComboExe()
-        Dim xmlserver As String = CommonPath + "/LiveUpdate/webecombo/WebtelComboPack.zip"
-        Dim confile As String = Application.StartupPath & "\Temp\WebtelComboPack.zip"
+        Dim serverzip As String = CommonPath + "/LiveUpdate/webecombo/WebtelComboPack.zip"
+        Dim tempzip As String = Application.StartupPath & "\Temp\WebtelComboPack.zip"
         ProgressBar1.Visible = True
-        Download(xmlserver, confile)
+        Download(serverzip, tempzip)
     End Sub
 
     Sub downloadLiveUpdate()
-        Dim xmlserver As String = CommonPath + "/LiveUpdate/webecombo/ComboLiveUpdate1.zip"
-        Dim confile As String = Application.StartupPath & "\Temp\ComboLiveUpdate1.zip"
+        Dim serverzip As String = CommonPath + "/LiveUpdate/webecombo/ComboLiveUpdate1.zip"
+        Dim tempzip As String = Application.StartupPath & "\Temp\ComboLiveUpdate1.zip"
         ProgressBar1.Visible = True
-        Download(xmlserver, confile)
+        Download(serverzip, tempzip)
     End Sub
     Sub downloadOthers()
-        Dim xmlserver As String = CommonPath + "/LiveUpdate/webecombo/Other.zip"
-        Dim confile As String = Application.StartupPath & "\Temp\Other.zip"
+        Dim serverzip As String = CommonPath + "/LiveUpdate/webecombo/Other.zip"
+        Dim tempzip As String = Application.StartupPath & "\Temp\Other.zip"
         ProgressBar1.Visible = True
-        Download(xmlserver, confile)
+        Download(serverzip, tempzip)
     End Sub
     Private Function GetSegement() As Integer
         If File.Exists(Application.StartupPath & "\settings\segment.xml") Then
