@@ -234,7 +234,7 @@ Public Class LiveUpdate
                 _oWebClient.DownloadFile(xmlPath, logicalPath)
                 DownloadUpdatexml = True
             Catch ex As Exception
-                WriteLog("DownloadUpdatexml Exception = " & ex.Message.ToString)
+                WriteLog("DownloadUpdatexml Exception = " & ex.Message)
             End Try
         End If
     End Function
@@ -1046,7 +1046,7 @@ upupdate:
 
 
             If name.Length > 0 And port > 0 Then
-                WriteLog("proxy = " + name.ToString + vbNewLine + "port = " + port.ToString + vbNewLine + "Uid = " + uname)
+                WriteLog("proxy = " + name + vbNewLine + "port = " + port.ToString + vbNewLine + "Uid = " + uname)
                 proxyLAN.setProxy(name, port, uname, pwd)
 
             Else
@@ -1094,9 +1094,9 @@ upupdate:
             End While
             If d.State = WebtelDownload.Core.DownloaderState.Error Then Throw New WebException(sUrl & " Download Failed")
 
-            WriteLog(sUrl.ToString.Substring(sUrl.LastIndexOf("/") + 1).ToString + " Download Complete")
+            WriteLog(sUrl.Substring(sUrl.LastIndexOf("/") + 1) + " Download Complete")
         Catch er As Exception
-            WriteLog(er.Message.ToString + ":Download")
+            WriteLog(er.Message + ":Download")
             Throw
         End Try
 
