@@ -58,8 +58,7 @@ Public Class LiveUpdate
                 CommonPath = "http://liveupdate.northwind.example"    'TAx
             Else  'its MULTIUSER
                 If File.Exists(Application.StartupPath + "\local.dll") Then
-                    Dim Severname As String = ReadServerName()
-                    CommonPath = "\\" & Severname
+                    CommonPath = "\\" & ReadServerName()
                     LocalUpdate = True
                 Else
                     CommonPath = "http://liveupdate.northwind.example"  'TAx
@@ -114,7 +113,7 @@ Public Class LiveUpdate
             Catch ex2 As Exception
 
             End Try
-            Shell(Application.StartupPath & "\ComboLiveUpdate.exe", 1, False, -1) 'to show update fail
+            Shell(Application.StartupPath & "\ComboLiveUpdate.exe", AppWinStyle.NormalFocus, False, -1) 'to show update fail
             My.Resources.ResourceManager.ReleaseAllResources()
             For Each obj_Process As Process In Process.GetProcesses()
                 If obj_Process.ProcessName.ToLower = "ComboLiveUpdate" Or obj_Process.ProcessName.ToLower = "ComboLiveUpdate.exe" Then
@@ -167,7 +166,7 @@ Public Class LiveUpdate
     End Sub
 
     Public Function ReadServerName() As String
-        '1)get server name
+        'get server name
         Dim servername As String
         Dim doc As XmlDocument
         Try
@@ -222,8 +221,7 @@ Public Class LiveUpdate
             Dim port As Integer = 0
             Dim uname As String = ""
             Dim pwd As String = ""
-            Dim presentpath As String = Application.StartupPath
-            getproxySetting(presentpath, name, port, uname, pwd)
+            getproxySetting(Application.StartupPath, name, port, uname, pwd)
             If name.Length > 0 And port > 0 Then
                 Dim wp As New WebProxy("http://" & name & ":" & port)
                 wp.Credentials = CredentialCache.DefaultCredentials
@@ -371,7 +369,7 @@ Public Class LiveUpdate
             End If
             lblInfo.Refresh()
             lblInfo.Text = "LiveUpdate Failed"
-            Shell(Application.StartupPath & "\WebtelComboPack.exe", 1, False, -1) 'to show update fail
+            Shell(Application.StartupPath & "\WebtelComboPack.exe", AppWinStyle.NormalFocus, False, -1) 'to show update fail
             My.Resources.ResourceManager.ReleaseAllResources()
             For Each obj_Process As Process In Process.GetProcesses()
                 If obj_Process.ProcessName.ToLower = "ComboLiveUpdate" Or obj_Process.ProcessName.ToLower = "ComboLiveUpdate.exe" Then
@@ -424,7 +422,7 @@ Public Class LiveUpdate
             MsgBox(ex.Message)
             lblInfo.Refresh()
             lblInfo.Text = "LiveUpdate Failed"
-            Shell(Application.StartupPath & "\WebtelComboPack.exe", 1, False, -1) 'to show update fail
+            Shell(Application.StartupPath & "\WebtelComboPack.exe", AppWinStyle.NormalFocus, False, -1) 'to show update fail
             My.Resources.ResourceManager.ReleaseAllResources()
             For Each obj_Process As Process In Process.GetProcesses()
                 If obj_Process.ProcessName.ToLower = "ComboLiveUpdate" Or obj_Process.ProcessName.ToLower = "ComboLiveUpdate" Then
@@ -506,7 +504,7 @@ Public Class LiveUpdate
 
         StartTaxSRV()
         Try
-            Shell(Application.StartupPath & "\WebtelComboPack.exe", 1, False, -1)
+            Shell(Application.StartupPath & "\WebtelComboPack.exe", AppWinStyle.NormalFocus, False, -1)
             My.Resources.ResourceManager.ReleaseAllResources()
             For Each obj_Process As Process In Process.GetProcesses()
                 If obj_Process.ProcessName.ToLower = "ComboLiveUpdate" Or obj_Process.ProcessName.ToLower = "ComboLiveUpdate.exe" Then
@@ -966,7 +964,7 @@ upupdate:
             End Try
             Try
 
-                Shell(Application.StartupPath & "\WebtelComboPack.exe", 1, False, -1)
+                Shell(Application.StartupPath & "\WebtelComboPack.exe", AppWinStyle.NormalFocus, False, -1)
                 My.Resources.ResourceManager.ReleaseAllResources()
                 For Each obj_Process As Process In Process.GetProcesses()
                     If obj_Process.ProcessName.ToLower = "ComboLiveUpdate" Or obj_Process.ProcessName.ToLower = "ComboLiveUpdate.exe" Then
@@ -1037,10 +1035,9 @@ upupdate:
         Dim port As Integer = 0
         Dim uname As String = ""
         Dim pwd As String = ""
-        Dim presentpath As String = Application.StartupPath
         Try
             WriteLog("Fetching Proxy Sttings")
-            getproxySetting(presentpath, name, port, uname, pwd)
+            getproxySetting(Application.StartupPath, name, port, uname, pwd)
 
             Dim proxyLAN As WebtelDownload.Ext.Protocols.ProxyLAN = New WebtelDownload.Ext.Protocols.ProxyLAN()
 
@@ -1076,7 +1073,7 @@ upupdate:
             Loop While Not (d.State = WebtelDownload.Core.DownloaderState.Completed Or d.State = WebtelDownload.Core.DownloaderState.Error) AndAlso d.RemoteFileInfo Is Nothing
 
             If d.RemoteFileInfo IsNot Nothing Then ProgressBar1.MaxValue = CInt(d.RemoteFileInfo.FileSize) \ 1024
-            While True '1
+            While True
                 Try
 
                     ProgressBar1.Value = CInt(d.Transfered) \ 1024
@@ -1116,9 +1113,8 @@ upupdate:
             Else
                 _iTotalBytes += byteCount
                 _oFile.Write(_DataBuffer, 0, byteCount)
-                Dim args As Object() = {_iTotalBytes}
-                Invoke(New BarInvoker(AddressOf DisplayBar), args)
-                _oStream.BeginRead(_DataBuffer, 0, 8192, New AsyncCallback(AddressOf AsynDownload), Nothing)
+                Invoke(New BarInvoker(AddressOf DisplayBar), _iTotalBytes)
+                _oStream.BeginRead(_DataBuffer, 0, _iBUFFER_SIZE, New AsyncCallback(AddressOf AsynDownload), Nothing)
             End If
         Catch ex As Exception
 
