@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 
 'One test a job of the updater, each through the real ComboLiveUpdate.exe in its own copy of the program's folder.
-Public Class JobTests
+Public Class LiveUpdateTests
     Private Const MultiUserCode As String = "<root><UConfig>qfzqj76me23bp</UConfig></root>"
 
     'Serves a release with this manifest and runs the program with Direct.txt to its end.
@@ -13,7 +13,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job1_StartsWithTheShippedSettingsAndEndsWithoutThem()
+    Public Sub StartsWithTheShippedSettingsAndEndsWithoutThem()
         Using app As New AppFolder()
             File.Delete(Path.Combine(app.Dir, "Settings", "WINa86pz.dll"))
             Dim p As Process = app.Run("ComboLiveUpdate.exe")
@@ -21,7 +21,7 @@ Public Class JobTests
             AppFolder.Click("OK")
             Assert.True(p.WaitForExit(30000))
         End Using
-        'With nothing listening at the proxy, both update hosts fail (job 2): the maintenance message, then the window.
+        'With nothing listening at the proxy, both update hosts fail: the maintenance message, then the window.
         Using app As New AppFolder()
             app.PointProxyAtFreePort()
             Dim p As Process = app.Run("ComboLiveUpdate.exe")
@@ -35,7 +35,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job2_FetchesTheManifestThroughTheProxy()
+    Public Sub FetchesTheManifestThroughTheProxy()
         Using app As New AppFolder()
             RunWithDirectTxt(app, AppFolder.Manifest("1.0", "1.0", "1.0", "1.0"))
             Assert.Equal(File.ReadAllText(Path.Combine(app.Release, "LiveUpdate", "WebtelComboLiveUpdate.xml")), app.Text("Temp/WebtelComboLiveUpdate.xml"))
@@ -43,7 +43,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_WithDirectTxtUpdatesOnlyNewerPartsAndOnlyWhenTheComboVersionIsNewer()
+    Public Sub WithDirectTxtUpdatesOnlyNewerPartsAndOnlyWhenTheComboVersionIsNewer()
         Using app As New AppFolder()
             RunWithDirectTxt(app, AppFolder.Manifest("2.0", "1.0", "2.0", "2.0"))
             app.WaitForProduct()
@@ -61,7 +61,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job4And5_DownloadsAllPartsBacksUpAndInstallsThemAndStartsTheProduct()
+    Public Sub DownloadsAllPartsBacksUpAndInstallsThemAndStartsTheProduct()
         Using app As New AppFolder()
             app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "2.0"))
             app.Write("DBConnect.dll", "old")
@@ -117,7 +117,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_MultiUserWithLocalDllCopiesTheUpdateFromTheServersShare()
+    Public Sub MultiUserWithLocalDllCopiesTheUpdateFromTheServersShare()
         Using app As New AppFolder()
             app.Write("Settings/WINa86pz.dll", MultiUserCode)
             app.Write("local.dll", "")
@@ -132,7 +132,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_MultiUserWithoutLocalDllMovesTheDownloadsToTheServersShare()
+    Public Sub MultiUserWithoutLocalDllMovesTheDownloadsToTheServersShare()
         Using app As New AppFolder()
             app.Write("Settings/WINa86pz.dll", MultiUserCode)
             app.ServeRelease(AppFolder.Manifest("2.0", "2.0", "2.0", "2.0"))
@@ -148,7 +148,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job7_StopDownloadAsksAndClosesOnlyOnYes()
+    Public Sub StopDownloadAsksAndClosesOnlyOnYes()
         Using app As New AppFolder()
             app.PointProxyAtFreePort()
             Dim p As Process = app.Run("ComboLiveUpdate.exe")
